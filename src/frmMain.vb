@@ -112,7 +112,7 @@ Public Class frmMain
         Dim crc As Long = &HFFFFFFFF
         Dim ctr As Long
 
-        For ctr = 0 To UBound(ByteArray) - 1
+        For ctr = 0 To UBound(ByteArray)
             crc = (((crc And (&HFFFFFF00)) \ 256) And &HFFFFFF) Xor CRCTable(CInt((crc And &HFF) Xor ByteArray(CInt(ctr))))
         Next ctr
 
@@ -170,7 +170,6 @@ Public Class frmMain
             Dim strTableFile As String = "clessemvtabdef.ini"
             Dim filecrc As Long = 0
             Dim lngCrc As Long = 0
-            Dim objCrc32 As New CRC32
             Dim filecrcbytes(3) As Byte
             Dim crcBytes(3) As Byte
             Dim FileLen As Int16 = 0
@@ -248,7 +247,7 @@ Public Class frmMain
 
                 fs.BaseStream.Read(byteBuff, 0, FileLen)
 
-                filecrc = objCrc32.GetCrc(byteBuff)
+                filecrc = calcCRC32(byteBuff)
                 filecrcbytes = System.BitConverter.GetBytes(filecrc)
 
                 'Keep the low 4 bytes
@@ -329,6 +328,7 @@ Public Class frmMain
                             If Not bIsLicensed Then
                                 txtText.Text += "License not found" & vbNewLine
                                 txtText.Refresh()
+                                blnSuccess = False
                             Else
                                 ' The template is overwritten at fixed offsets: length at 10 to
                                 ' 11, checksum at 12 to 15, licence bytes at 17 to 20. The same
