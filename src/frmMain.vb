@@ -246,6 +246,7 @@ Public Class frmMain
                 Array.Reverse(FileLenBytes, 0, 2)
 
                 fs.BaseStream.Read(byteBuff, 0, FileLen)
+                fs.Close()
 
                 filecrc = calcCRC32(byteBuff)
                 filecrcbytes = System.BitConverter.GetBytes(filecrc)
@@ -259,6 +260,10 @@ Public Class frmMain
                 Do While blnSuccess
                     'Get data from server
                     num = theStream.Read(buffer, 0, 2)
+                    ' A length split across TCP segments is read on; fewer than 2 bytes means the
+                    ' SPOT closed the connection, which ends the session.
+                    If num = 1 Then num += theStream.Read(buffer, 1, 1)
+                    If num < 2 Then Exit Do
 
                     If num = 2 Then
                         Dim nlenc As Integer
@@ -280,6 +285,13 @@ Public Class frmMain
 
                         'Now, based on the response, handle a command appropriately, to implement the rest of the application:
                         num = theStream.Read(buffer, 0, nlenc)
+                        ' A reply split across TCP segments is read on until all nlenc bytes are in;
+                        ' if the SPOT closes the connection first, Exit Do ends the session.
+                        While num < nlenc
+                            Dim more As Integer = theStream.Read(buffer, num, nlenc - num)
+                            If more = 0 Then Exit Do
+                            num += more
+                        End While
 
                         System.Diagnostics.Debug.WriteLine("Rx: " & BytesToHex(buffer, 0, num, True))
 

@@ -45,7 +45,7 @@ Public Class SessionTests
         End Try
     End Sub
 
-    <Test>
+    <Test, Timeout(60000)>
     Public Sub ErrorsAreReported()
         'An empty entry is no address: nothing is connected
         Dim noAddress As String = Assert.Throws(Of FormatException)(Sub() IPAddress.Parse("")).Message
@@ -60,6 +60,22 @@ Public Class SessionTests
             'A reply whose length field leaves fewer than 4 bytes
             listener.AcceptTcpClientAsync().ContinueWith(Sub(accepted) accepted.Result.GetStream().Write(New Byte() {0, 5}, 0, 2))
             Assert.That(RunSession("127.0.0.1"), Does.Contain("File Upload Started" & vbNewLine & "Invalid reply length = 3" & vbNewLine & "Disconnected from SPOT"))
+
+            'A reply that comes in two parts is answered, then the SPOT closes the connection
+            Dim request() As Byte = Nothing
+            listener.AcceptTcpClientAsync().ContinueWith(
+                Sub(accepted)
+                    Dim stream As NetworkStream = accepted.Result.GetStream()
+                    Dim reader As New BinaryReader(stream)
+                    reader.ReadBytes(9)
+                    stream.Write(New Byte() {0, 6, &H80, 0}, 0, 4)
+                    Threading.Thread.Sleep(200)
+                    stream.Write(New Byte() {1, 0}, 0, 2)
+                    request = reader.ReadBytes(7)
+                    accepted.Result.Close()
+                End Sub)
+            Assert.That(RunSession("127.0.0.1"), Does.EndWith("File Upload Started" & vbNewLine & "Disconnected from SPOT" & vbNewLine & "Please close the window to exit." & vbNewLine))
+            Assert.That(request, [Is].EqualTo(New Byte() {0, 7, 1, 0, &H10, 2, 0}))
 
             'No table file in the working directory
             File.Delete(Path.Combine(workDir, "clessemvtabdef.ini"))
