@@ -154,24 +154,18 @@ Public Class frmMain
     Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             Dim tcpServer As TcpClient = Nothing
-            Dim strReply As String = ""
             Dim strIPAddress As String = ""
             Dim port As Integer = 5200
-            Dim strData As String = ""
             Dim blnSuccess As Boolean = True
-            Dim binReader As BinaryReader = Nothing
             Dim retAPDU(3) As Byte
             Dim ABuff(7) As Byte
             Dim PP As Integer = &H187000
-            Dim bFileFound As Boolean = True
             Dim strLICFileList(0) As String
             Dim bIsLicensed As Boolean = False
             Dim fname As String = ""
             Dim strTableFile As String = "clessemvtabdef.ini"
             Dim filecrc As Long = 0
-            Dim lngCrc As Long = 0
             Dim filecrcbytes(3) As Byte
-            Dim crcBytes(3) As Byte
             Dim FileLen As Int16 = 0
             Dim FileLenBytes(1) As Byte
             Dim hdrlen As Short = 0
