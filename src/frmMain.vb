@@ -37,7 +37,7 @@ Public Class frmMain
 
         j = 1
         For i = 0 To Input.GetUpperBound(0)
-            bytAsc = CByte(Input(i))
+            bytAsc = Input(i)
 
             ' Hex drops the leading zero, so values below 16 are padded. For example &H0A is
             ' written as "0A".
@@ -101,7 +101,7 @@ Public Class frmMain
             Bytes(i) = CByte("&H" & hx.Substring(i * 2, 2))   'CByte is used instead of CType for .NET 1.0 compatibility
         Next i
 
-        Return (Bytes)
+        Return Bytes
 
     End Function
 
@@ -215,8 +215,7 @@ Public Class frmMain
                 Dim theStream As NetworkStream = tcpServer.GetStream()
                 ' With linger on, Close in Finally can block for up to 30 seconds while unsent
                 ' data is delivered.
-                Dim linger As New LingerOption(True, 30)
-                tcpServer.LingerState = linger
+                tcpServer.LingerState = New LingerOption(True, 30)
                 tcpServer.NoDelay = False
                 ' 900000 ms is 15 minutes; a Read that waits longer throws, and the Catch below
                 ' ends the session.
@@ -264,7 +263,7 @@ Public Class frmMain
                         ' Each reply starts with a 2-byte big-endian length that counts those 2
                         ' bytes as well, so nlenc is what is left to read. For example 00 09 gives
                         ' 7.
-                        nlenc = (CInt(buffer(0)) * &H100 + CInt(buffer(1)) - 2)
+                        nlenc = buffer(0) * &H100 + buffer(1) - 2
                         ' At least 4 bytes are needed because the reply type is taken from
                         ' buffer(0) to buffer(3).
                         If nlenc < 4 Then
@@ -351,7 +350,7 @@ Public Class frmMain
                         ElseIf HexVal = "81000001" Then 'Response to giving the file length, file name, file crc
 
                             Select Case buffer(4)
-                                Case CByte(0)
+                                Case 0
                                     'OK - Send the file
                                     byteArr = New Byte(FileLen + 11) {}
                                     HexToBytes("04bf0100000200000000").CopyTo(byteArr, 0)
@@ -372,7 +371,7 @@ Public Class frmMain
 
                                     'Send File
                                     theStream.Write(byteArr, 0, byteArr.Length)
-                                Case CByte(22)
+                                Case 22
                                     'File already exists - delete the old file
                                     txtText.Text += "Old file will be deleted" & vbNewLine
                                     txtText.Refresh()
@@ -383,7 +382,7 @@ Public Class frmMain
                                     theStream.Write(byteArr, 0, byteArr.Length)
                             End Select
                         ElseIf HexVal = "81000002" Then 'Response after finishing the upload
-                            If (buffer(4) = CByte(2)) Then
+                            If buffer(4) = 2 Then
                                 txtText.Text += "File Upload Completed Successfully" & vbNewLine
                                 txtText.Refresh()
                                 txtText.Text += "SPOT system will now be restarted..." & vbNewLine
@@ -402,7 +401,7 @@ Public Class frmMain
                                 blnSuccess = False
                             End If
                         ElseIf HexVal = "81000004" Then 'Response to a file deletion
-                            If buffer(4) = CByte(0) Then
+                            If buffer(4) = 0 Then
                                 byteArr = HexToBytes("0025010000014501000004b38f54616802f2b4fd1200000000000000000000000000000000")
                                 FileLenBytes.CopyTo(byteArr, 10)
                                 filecrcbytes.CopyTo(byteArr, 12)
